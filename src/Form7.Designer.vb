@@ -40,6 +40,7 @@ Partial Class Form7
         Me.MinimizeBox = False
         Me.Name = "Form7"
         Me.ShowIcon = False
+        Me.ShowInTaskbar = False
         Me.Text = "データコンパクト"
         Me.ResumeLayout(False)
 
