@@ -88,13 +88,11 @@ int GetPrivateProfileString(const char *section, const char *key, const char *de
             break;
         }
     }
-    n = size > 0 ? (int)strlen(found) : 0;
-    if (n >= size)
+    n = (int)strlen(found);
+    if (n > size - 1)
         n = size - 1;
-    if (size > 0) {
-        memcpy(buffer, found, n);
-        buffer[n] = '\0';
-    }
+    memcpy(buffer, found, n);
+    buffer[n] = '\0';
     free(copy);
     free(text);
     free(path);
