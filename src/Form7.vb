@@ -278,8 +278,8 @@ Public Class Form7
 
     ''' <summary>
     ''' Copies the file into a timestamped backup folder, re-saves the copy to a compare file, and
-    ''' overwrites the original only when the re-save is not larger. On an exception the file is in
-    ''' neither list.
+    ''' overwrites the original only when the re-save is not larger. On an exception the file goes to
+    ''' the failure list.
     ''' </summary>
     Private Sub DataCompactEx(ByVal Filename As String _
                                 , ByRef Result As String _
@@ -287,12 +287,14 @@ Public Class Form7
                                 , ByRef StrAllMsgOK As ArrayList _
                                 , ByRef StrAllMsgNG As ArrayList _
                                 )
+        Dim TargetFileName As String = Nothing
+        Dim Stamptime As String = Nothing
+        Dim Diffcheck As Boolean = False
+        Dim Replacing As Boolean = False
         Try
             Dim nErrors As Integer = 0
             Dim nWarnings As Integer = 0
-            Dim TargetFileName As String = Nothing
             Dim CopyFileName As String = Nothing
-            Dim Stamptime As String = Nothing
 
             '拡張子判断
             Dim tempPath As String = Path.GetDirectoryName(Filename)
@@ -313,7 +315,6 @@ Public Class Form7
 
             '読み取り専用対応
             Dim tempAttNormal As FileAttributes = File.GetAttributes(TargetFileName)
-            Dim Diffcheck As Boolean = False
             ' Diffcheck records whether the original was read-only. File.Copy carries the
             ' attribute to the copy, so it is cleared there before opening.
             If (tempAttNormal And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
@@ -365,6 +366,7 @@ Public Class Form7
                 '非表示で開く
                 swModel = swApp.OpenDoc6(TargetFileName, ModelType, swOpenDocOptions_e.swOpenDocOptions_Silent, "", nErrors, nWarnings)
                 ' The original is rewritten from the backup copy, which stays as the dated backup.
+                Replacing = True
                 swModel.SaveAs4(Filename, swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, nErrors, nWarnings)
                 StrAllMsgOK.Add(Path.GetFileName(Filename))
                 ' Example: "（サイズ： 1,234,567Byte  ⇒  987,654Byte）".
@@ -384,16 +386,26 @@ Public Class Form7
             sizeCFI = Nothing
             Diffcheck = Nothing
 
-            ' The backup folder goes only while no file in the whole run has succeeded. A
-            ' non-recursive delete throws if the folder is not empty, and the catch takes it.
+            ' The backup folder goes only while no file in the whole run has succeeded, and only
+            ' when it is empty.
             If StrAllMsgOK.Count = 0 Then
-                If Directory.Exists(Result) Then
+                If Directory.Exists(Result) AndAlso Directory.GetFileSystemEntries(Result).Length = 0 Then
                     Directory.Delete(Result, False)
                 End If
             End If
 
         Catch ex As Exception
-            ' Only visibility is restored here. No list entry is added.
+            ' The file's documents are closed and its copies removed, except the backup once the
+            ' original's rewrite has begun. A lifted read-only flag is set back.
+            If TargetFileName IsNot Nothing Then
+                swApp.CloseDoc(TargetFileName)
+                swApp.CloseDoc(Stamptime)
+                swApp.CloseDoc(Filename)
+                If File.Exists(Stamptime) Then File.Delete(Stamptime)
+                If Not Replacing AndAlso File.Exists(TargetFileName) Then File.Delete(TargetFileName)
+            End If
+            If Diffcheck Then File.SetAttributes(Filename, File.GetAttributes(Filename) Or FileAttributes.ReadOnly)
+            StrAllMsgNG.Add(Path.GetFileName(Filename))
             swApp.DocumentVisible(True, ModelType)
         End Try
     End Sub

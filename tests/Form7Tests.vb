@@ -142,15 +142,34 @@ Public Class Form7Tests
     End Sub
 
     <Fact>
-    Public Sub PrtFileGetsNoDocumentTypeAndLandsInNeitherList()
+    Public Sub FileThatDoesNotOpenIsReportedAndLeavesNoCopy()
         Dim part As String = AddFile("a.prt", Compressible)
         Dim form As New Form7
 
         Run(form, DialogResult.Yes, """" & part & """", DialogResult.OK)
 
         Assert.Empty(form.StrAllmsgOK)
-        Assert.Empty(form.StrAllmsgNG)
+        Assert.Equal({"a.prt"}, form.StrAllmsgNG.Cast(Of String))
+        Assert.Equal({part}, Directory.GetFiles(Folder, "*", SearchOption.AllDirectories))
         Assert.Equal(Compressible, File.ReadAllBytes(part))
+    End Sub
+
+    <Fact>
+    Public Sub LockedOriginalIsReportedKeepsItsBackupAndIsClosed()
+        Dim part As String = AddFile("a.sldprt", Compressible)
+        File.SetAttributes(part, FileAttributes.ReadOnly)
+        Dim form As New Form7
+
+        Using New FileStream(part, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Run(form, DialogResult.Yes, """" & part & """", DialogResult.OK)
+        End Using
+
+        Assert.Empty(form.StrAllmsgOK)
+        Assert.Equal({"a.sldprt"}, form.StrAllmsgNG.Cast(Of String))
+        Dim backup As String = Directory.GetFiles(Folder, "a_*", SearchOption.AllDirectories).Single()
+        Assert.Equal(Compressible, File.ReadAllBytes(backup))
+        Assert.True(File.GetAttributes(part).HasFlag(FileAttributes.ReadOnly))
+        Assert.Null(form.swApp.ActiveDoc)
     End Sub
 
 #End Region
