@@ -17,7 +17,7 @@ Public Class Form7
     Friend iniFile As String = Nothing
     Friend swApp As SldWorks
     Friend swModel As ModelDoc2 = Nothing
-    Friend nResult As String = Nothing
+    Friend BackupFolder As String = Nothing
     Friend ModelType As swDocumentTypes_e
     Friend Extensionname As String = Nothing
     Friend StartPath As String = Nothing
@@ -172,10 +172,10 @@ Public Class Form7
 
             'openDlg.showdialogが[開く]の場合に
             If openDlg.ShowDialog() = DialogResult.OK Then
-                For Each ExaminationTarget As String In openDlg.FileNames
+                For Each SelectedFile As String In openDlg.FileNames
 
                     '選択の「接尾部」で拡張子判断
-                    Extensionname = UCase(Path.GetExtension(ExaminationTarget))
+                    Extensionname = UCase(Path.GetExtension(SelectedFile))
 
                     ' Only the three SOLIDWORKS extensions get a type. Anything else is passed on
                     ' as swDocNONE.
@@ -189,21 +189,21 @@ Public Class Form7
                         ModelType = swDocumentTypes_e.swDocNONE
                     End If
 
-                    ' nResult is overwritten per file, so the message shows only the last file's
-                    ' backup folder.
-                    Call DataCompactEx(ExaminationTarget _
-                                        , nResult _
+                    ' BackupFolder is overwritten per file, so the message shows only the last
+                    ' file's backup folder.
+                    Call DataCompactEx(SelectedFile _
+                                        , BackupFolder _
                                         , ModelType _
                                         , StrAllmsgOK _
                                         , StrAllmsgNG _
                                         )
 
                     '直近選択ﾌｫﾙﾀﾞ保存
-                    InitialFolder = Path.GetDirectoryName(ExaminationTarget)
+                    InitialFolder = Path.GetDirectoryName(SelectedFile)
                     ' Written per file, so the last folder reached is kept even if a later step
                     ' throws.
                     Call WritePrivateProfileString("SizeReduce", "PreviousPath", InitialFolder, iniFile)
-                Next ExaminationTarget
+                Next SelectedFile
 
             Else
                 'キャンセル処理
@@ -229,7 +229,7 @@ Public Class Form7
                     System.Windows.Forms.MessageBox.Show("*****データコンパクト済み*****" & vbCrLf _
                                                      & StrAllMessageOK & vbCrLf _
                                                      & "処理が完了しました。" & vbCrLf & vbCrLf _
-                                                     & "バックアップ先： " & nResult & vbCrLf & vbCrLf & vbCrLf _
+                                                     & "バックアップ先： " & BackupFolder & vbCrLf & vbCrLf & vbCrLf _
                                                      & "*****データコンパクト不可能*****" & vbCrLf _
                                                      & StrAllMessageNG _
                                                      , "データコンパクト" _
@@ -242,7 +242,7 @@ Public Class Form7
                     System.Windows.Forms.MessageBox.Show("*****データコンパクト済み*****" & vbCrLf _
                                                      & StrAllMessageOK & vbCrLf _
                                                      & "処理が完了しました。" & vbCrLf & vbCrLf _
-                                                     & "バックアップ先： " & nResult _
+                                                     & "バックアップ先： " & BackupFolder _
                                                      , "データコンパクト" _
                                                      , MessageBoxButtons.OK _
                                                      , MessageBoxIcon.Information _
@@ -288,8 +288,8 @@ Public Class Form7
                                 , ByRef StrAllMsgNG As ArrayList _
                                 )
         Dim TargetFileName As String = Nothing
-        Dim Stamptime As String = Nothing
-        Dim Diffcheck As Boolean = False
+        Dim CompareFileName As String = Nothing
+        Dim WasReadOnly As Boolean = False
         Dim Replacing As Boolean = False
         Try
             Dim nErrors As Integer = 0
@@ -297,31 +297,31 @@ Public Class Form7
             Dim CopyFileName As String = Nothing
 
             '拡張子判断
-            Dim tempPath As String = Path.GetDirectoryName(Filename)
+            Dim FolderPath As String = Path.GetDirectoryName(Filename)
             ' One backup folder per source folder and run.
-            If Not Directory.Exists(tempPath & "\" & TimeStamp) Then
-                Directory.CreateDirectory(tempPath & "\" & TimeStamp)
+            If Not Directory.Exists(FolderPath & "\" & TimeStamp) Then
+                Directory.CreateDirectory(FolderPath & "\" & TimeStamp)
             End If
 
             ' Example: with stamp S, C:\w\a.sldprt becomes C:\w\S\a_S.sldprt, with compare file
             ' C:\w\S\a_S_Compare.sldprt. The copy overwrites an existing file.
-            TargetFileName = tempPath & "\" & TimeStamp & "\" & Path.GetFileNameWithoutExtension(Filename) & "_" & TimeStamp & Path.GetExtension(Filename)
-            Stamptime = tempPath & "\" & TimeStamp & "\" & Path.GetFileNameWithoutExtension(Filename) & "_" & TimeStamp & "_Compare" & Path.GetExtension(Filename)
-            Result = tempPath & "\" & TimeStamp
+            TargetFileName = FolderPath & "\" & TimeStamp & "\" & Path.GetFileNameWithoutExtension(Filename) & "_" & TimeStamp & Path.GetExtension(Filename)
+            CompareFileName = FolderPath & "\" & TimeStamp & "\" & Path.GetFileNameWithoutExtension(Filename) & "_" & TimeStamp & "_Compare" & Path.GetExtension(Filename)
+            Result = FolderPath & "\" & TimeStamp
 
             'コピーファイル2種の作成
 
             File.Copy(Filename, TargetFileName, True)
 
             '読み取り専用対応
-            Dim tempAttNormal As FileAttributes = File.GetAttributes(TargetFileName)
-            ' Diffcheck records whether the original was read-only. File.Copy carries the
-            ' attribute to the copy, so it is cleared there before opening.
-            If (tempAttNormal And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
-                Diffcheck = True
-                File.SetAttributes(TargetFileName, tempAttNormal And (Not FileAttributes.ReadOnly))
+            Dim OriginalAttributes As FileAttributes = File.GetAttributes(TargetFileName)
+            ' File.Copy carries the original's read-only attribute to the copy, so it is cleared
+            ' there before opening.
+            If (OriginalAttributes And FileAttributes.ReadOnly) = FileAttributes.ReadOnly Then
+                WasReadOnly = True
+                File.SetAttributes(TargetFileName, OriginalAttributes And (Not FileAttributes.ReadOnly))
             Else
-                Diffcheck = False
+                WasReadOnly = False
             End If
 
 
@@ -332,11 +332,11 @@ Public Class Form7
             swModel = swApp.OpenDoc6(TargetFileName, ModelType, swOpenDocOptions_e.swOpenDocOptions_Silent, "", nErrors, nWarnings)
             ' This save exists only to measure the re-saved size. The backup copy on disk stays
             ' unchanged.
-            swModel.SaveAs4(Stamptime, swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, nErrors, nWarnings)
+            swModel.SaveAs4(CompareFileName, swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, nErrors, nWarnings)
 
             'サイズを比較してコンパクトに成功したかどうかを調べる
             Dim ofi2 As New System.IO.FileInfo(Filename)
-            Dim cfi2 As New System.IO.FileInfo(Stamptime)
+            Dim cfi2 As New System.IO.FileInfo(CompareFileName)
             Dim sizeOFI As Long = ofi2.Length
             Dim sizeCFI As Long = cfi2.Length
 
@@ -346,21 +346,21 @@ Public Class Form7
                 ' A larger re-save leaves the original untouched and removes both copies. The
                 ' documents are closed first so the files can be deleted.
                 swApp.CloseDoc(TargetFileName)
-                swApp.CloseDoc(Stamptime)
-                File.Delete(Stamptime)
+                swApp.CloseDoc(CompareFileName)
+                File.Delete(CompareFileName)
                 File.Delete(TargetFileName)
                 StrAllMsgNG.Add(Path.GetFileName(Filename))
 
             Else
 
                 ' Equal size counts as success.
-                swApp.CloseDoc(Stamptime)
-                File.Delete(Stamptime)
+                swApp.CloseDoc(CompareFileName)
+                File.Delete(CompareFileName)
 
                 '読み取り専用をもとに戻す
-                If Diffcheck Then
+                If WasReadOnly Then
                     ' The read-only flag is lifted so SaveAs can overwrite the original.
-                    File.SetAttributes(Filename, tempAttNormal And (Not FileAttributes.ReadOnly))
+                    File.SetAttributes(Filename, OriginalAttributes And (Not FileAttributes.ReadOnly))
                 End If
 
                 '非表示で開く
@@ -375,16 +375,16 @@ Public Class Form7
                 swApp.CloseDoc(Filename)
 
                 '読み取り専用に戻す
-                If Diffcheck Then
+                If WasReadOnly Then
                     ' Read-only is set back only when the original had it.
-                    File.SetAttributes(Filename, tempAttNormal Or (FileAttributes.ReadOnly))
+                    File.SetAttributes(Filename, OriginalAttributes Or (FileAttributes.ReadOnly))
                 End If
             End If
 
             swApp.DocumentVisible(True, ModelType)
             sizeOFI = Nothing
             sizeCFI = Nothing
-            Diffcheck = Nothing
+            WasReadOnly = Nothing
 
             ' The backup folder goes only while no file in the whole run has succeeded, and only
             ' when it is empty.
@@ -399,12 +399,12 @@ Public Class Form7
             ' original's rewrite has begun. A lifted read-only flag is set back.
             If TargetFileName IsNot Nothing Then
                 swApp.CloseDoc(TargetFileName)
-                swApp.CloseDoc(Stamptime)
+                swApp.CloseDoc(CompareFileName)
                 swApp.CloseDoc(Filename)
-                If File.Exists(Stamptime) Then File.Delete(Stamptime)
+                If File.Exists(CompareFileName) Then File.Delete(CompareFileName)
                 If Not Replacing AndAlso File.Exists(TargetFileName) Then File.Delete(TargetFileName)
             End If
-            If Diffcheck Then File.SetAttributes(Filename, File.GetAttributes(Filename) Or FileAttributes.ReadOnly)
+            If WasReadOnly Then File.SetAttributes(Filename, File.GetAttributes(Filename) Or FileAttributes.ReadOnly)
             StrAllMsgNG.Add(Path.GetFileName(Filename))
             swApp.DocumentVisible(True, ModelType)
         End Try
