@@ -294,7 +294,6 @@ Public Class Form7
         Try
             Dim nErrors As Integer = 0
             Dim nWarnings As Integer = 0
-            Dim CopyFileName As String = Nothing
 
             '拡張子判断
             Dim FolderPath As String = Path.GetDirectoryName(Filename)
@@ -335,13 +334,11 @@ Public Class Form7
             swModel.SaveAs4(CompareFileName, swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, nErrors, nWarnings)
 
             'サイズを比較してコンパクトに成功したかどうかを調べる
-            Dim ofi2 As New System.IO.FileInfo(Filename)
-            Dim cfi2 As New System.IO.FileInfo(CompareFileName)
-            Dim sizeOFI As Long = ofi2.Length
-            Dim sizeCFI As Long = cfi2.Length
+            Dim OriginalSize As Long = New FileInfo(Filename).Length
+            Dim CompareSize As Long = New FileInfo(CompareFileName).Length
 
             'オリジナルより大きい場合
-            If sizeCFI > sizeOFI Then
+            If CompareSize > OriginalSize Then
 
                 ' A larger re-save leaves the original untouched and removes both copies. The
                 ' documents are closed first so the files can be deleted.
@@ -370,7 +367,7 @@ Public Class Form7
                 swModel.SaveAs4(Filename, swSaveAsVersion_e.swSaveAsCurrentVersion, swSaveAsOptions_e.swSaveAsOptions_Silent, nErrors, nWarnings)
                 StrAllMsgOK.Add(Path.GetFileName(Filename))
                 ' Example: "（サイズ： 1,234,567Byte  ⇒  987,654Byte）".
-                StrAllMsgOK.Add("（サイズ： " & sizeOFI.ToString("#,0") & "Byte  ⇒  " & sizeCFI.ToString("#,0") & "Byte）")
+                StrAllMsgOK.Add("（サイズ： " & OriginalSize.ToString("#,0") & "Byte  ⇒  " & CompareSize.ToString("#,0") & "Byte）")
                 swApp.CloseDoc(TargetFileName)
                 swApp.CloseDoc(Filename)
 
@@ -382,8 +379,8 @@ Public Class Form7
             End If
 
             swApp.DocumentVisible(True, ModelType)
-            sizeOFI = Nothing
-            sizeCFI = Nothing
+            OriginalSize = Nothing
+            CompareSize = Nothing
             WasReadOnly = Nothing
 
             ' The backup folder goes only while no file in the whole run has succeeded, and only
