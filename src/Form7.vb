@@ -413,11 +413,11 @@ Public Class Form7
     ''' </summary>
     Private Sub ExtensionRemember(ByVal ModelType As Integer, ByRef Result As Integer)
 
-        If ModelType = 1 Then
+        If ModelType = swDocumentTypes_e.swDocPART Then
             Result = 1
-        ElseIf ModelType = 2 Then
+        ElseIf ModelType = swDocumentTypes_e.swDocASSEMBLY Then
             Result = 2
-        ElseIf ModelType = 3 Then
+        ElseIf ModelType = swDocumentTypes_e.swDocDRAWING Then
             Result = 3
         Else
             Result = 0
